@@ -1,0 +1,74 @@
+Imports System.Net.Http
+Imports System.Net.Http.Formatting
+Imports Newtonsoft.Json
+Imports System.Data.Odbc
+Imports Newtonsoft.Json.Serialization
+Imports Newtonsoft.Json.Linq
+Imports System.Data.SqlClient
+Imports System.Data.OleDb
+Imports System.Security.Cryptography
+Imports WINDAZ4.ZenraRa2
+
+Partial Module Main
+
+#Region "Proyecto"
+    ''' <summary>
+    ''' Returns Nothing when the API answers with a non-success status. The error is only logged, so
+    ''' callers must check for Nothing.
+    ''' </summary>
+    Private Async Function GetMenuProyectoAsync(proyectoId As Integer) As Task(Of List(Of ItemMenu))
+        Dim menuProyecto As List(Of ItemMenu) = Nothing
+
+        Console.Info3("Obteniendo menu para el proyecto id {0}", proyectoId)
+        Dim response As HttpResponseMessage = Await httpClient.GetAsync($"/api/proyectos2/{proyectoId}/menu")
+        If response.IsSuccessStatusCode Then
+
+            Dim strContent As String = Await response.Content.ReadAsStringAsync
+
+            menuProyecto = JsonConvert.DeserializeObject(Of List(Of ItemMenu))(strContent)
+
+            Console.Debug3("Menu obtenido correctamente")
+            Console.Trace4("Cantidad de items de menu totales: {0}", menuProyecto.Count.ToString)
+
+        Else
+            ' On failure, the response body is read as an HttpErrorMessage so that its message and
+            ' details can be logged.
+            Dim ex As HttpErrorMessage = Await response.Content.ReadAsAsync(Of HttpErrorMessage)
+            Console.Error3("Ha ocurrido un error al intentar obtener el menu de proyectos desde la API")
+            Console.Error4("Mensaje: {0}", ex.Message)
+            Console.Error4("Detalles: {0}", ex.MessageDetail)
+        End If
+
+        Return menuProyecto
+    End Function
+#End Region
+
+End Module
+#Region "Procesar Servicio"
+#Region "ParamServProcesar"
+#End Region
+#Region "ProcesarParams"
+#End Region
+#Region "Enumeraciones"
+
+#End Region
+#Region "InitDesc"
+#End Region
+#End Region
+#Region "Clases"
+Friend Class Usuario
+    Public Property UserName As String
+    Public Property Password As String
+    Public Property Codigo As Integer
+    Public Property Sistema As String
+
+    ''' <summary>
+    ''' Only UserName and Password are set here. Codigo stays 0 and Sistema stays Nothing until they
+    ''' are assigned.
+    ''' </summary>
+    Public Sub New(usuario As String, password As String)
+        Me.UserName = usuario
+        Me.Password = password
+    End Sub
+End Class
+#End Region
