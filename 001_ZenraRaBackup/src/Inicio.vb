@@ -1,0 +1,6 @@
+Module Inicio
+    <STAThread>
+    Sub Main()
+        Execute()
+    End Sub
+End Module

@@ -1,0 +1,13 @@
+using System.Windows.Forms;
+
+namespace ZenraRa.Backup.Launcher
+{
+    static class Program
+    {
+        [System.STAThread]
+        static void Main()
+        {
+            Application.Run(new frmPincipal());
+        }
+    }
+}

@@ -1,0 +1,6 @@
+Module Inicio
+    <STAThread>
+    Sub Main()
+        Run()
+    End Sub
+End Module
