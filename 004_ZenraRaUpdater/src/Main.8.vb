@@ -71,4 +71,10 @@ Friend Class Usuario
         Me.Password = password
     End Sub
 End Class
+
+''' <summary>The error body of the RENROVAN API.</summary>
+Friend Class HttpErrorMessage
+    Public Property Message As String
+    Public Property MessageDetail As String
+End Class
 #End Region

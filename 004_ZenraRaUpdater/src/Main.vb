@@ -24,7 +24,7 @@ Partial Module Main
 
     Dim fechaDesde As DateTime = DateTime.MinValue
     Dim silenciosa As Boolean = False
-    Dim codigoUsuarioRenrovan As Integer? = Nothing
+    Dim codigoUsuarioDaz As Integer? = Nothing
     Dim fuerzaActualización As Boolean = False
     Dim correBackup As Boolean = True
     Dim ejecutadoPorLauncher As Boolean = False
@@ -129,7 +129,7 @@ Partial Module Main
             If oLogica.Grupos_Select(9999, Nothing, Nothing, Nothing, Nothing, oTran).Rows.Count = 0 AndAlso Not modoConsulta Then
                 Console.Debug2("No existe el grupo 'Novedades' (9999)")
                 Console.Info2("Insertando grupo 'Novedades'")
-                If oLogica.Grupos_Insert(New Grupo With {.Id = 9999, .Descripcion = "Novedades", .Modificacion = New DateTime(2019, 1, 1), .Usuario = codigoUsuarioRenrovan}, oTran) Is Nothing Then
+                If oLogica.Grupos_Insert(New Grupo With {.Id = 9999, .Descripcion = "Novedades", .Modificacion = New DateTime(2019, 1, 1), .Usuario = codigoUsuarioDaz}, oTran) Is Nothing Then
                     Console.Error2(oLogica.MessageError)
                     oLogica.CancelarTransaccion(oTran)
                     Environment.ExitCode = 1
@@ -140,7 +140,7 @@ Partial Module Main
             If oLogica.Grupos_Select(9990, Nothing, Nothing, Nothing, Nothing, oTran).Rows.Count = 0 AndAlso Not modoConsulta Then
                 Console.Debug2("No existe el grupo 'Descartados' (9990)")
                 Console.Info2("Insertando grupo 'Descartados'")
-                If oLogica.Grupos_Insert(New Grupo With {.Id = 9990, .Descripcion = "Descartados", .Modificacion = New DateTime(2019, 1, 1), .Usuario = codigoUsuarioRenrovan}, oTran) Is Nothing Then
+                If oLogica.Grupos_Insert(New Grupo With {.Id = 9990, .Descripcion = "Descartados", .Modificacion = New DateTime(2019, 1, 1), .Usuario = codigoUsuarioDaz}, oTran) Is Nothing Then
                     Console.Error2(oLogica.MessageError)
                     oLogica.CancelarTransaccion(oTran)
                     Environment.ExitCode = 1
@@ -151,7 +151,7 @@ Partial Module Main
             If oLogica.Grupos_Select(9991, Nothing, Nothing, Nothing, Nothing, oTran).Rows.Count = 0 AndAlso Not modoConsulta Then
                 Console.Debug2("No existe el grupo 'Originales RENROVAN' (9991)")
                 Console.Info2("Insertando grupo 'Originales RENROVAN'")
-                If oLogica.Grupos_Insert(New Grupo With {.Id = 9991, .Descripcion = "Originales RENROVAN", .Modificacion = New DateTime(2019, 1, 1), .Usuario = codigoUsuarioRenrovan}, oTran) Is Nothing Then
+                If oLogica.Grupos_Insert(New Grupo With {.Id = 9991, .Descripcion = "Originales RENROVAN", .Modificacion = New DateTime(2019, 1, 1), .Usuario = codigoUsuarioDaz}, oTran) Is Nothing Then
                     Console.Error2(oLogica.MessageError)
                     oLogica.CancelarTransaccion(oTran)
                     Environment.ExitCode = 1
@@ -362,8 +362,8 @@ Partial Module Main
             Dim oCon As SqlConnection = ConectarBaseDestino()
             If oCon Is Nothing Then Environment.ExitCode = 12 : Exit Function
 
-            codigoUsuarioRenrovan = ObtenerUsuarioRENROVAN(oCon)
-            If Not codigoUsuarioRenrovan.HasValue Then Environment.ExitCode = 58 : Exit Function
+            codigoUsuarioDaz = ObtenerUsuarioRENROVAN(oCon)
+            If Not codigoUsuarioDaz.HasValue Then Environment.ExitCode = 58 : Exit Function
 
             Dim url As String = My.Settings.API_URL
             If Not String.IsNullOrEmpty(url) Then
@@ -391,6 +391,9 @@ Partial Module Main
                 End If
                 If actualizaProyectos Then
                     ActualizarProyectos(oCon, idActualizar).GetAwaiter.GetResult()
+                End If
+                If actualizaPRGs Then
+                    ActualizarPrgs(oCon).GetAwaiter.GetResult()
                 End If
 
                 ' The backup runs only after a successful API login. It runs whatever the outcome

@@ -1,0 +1,114 @@
+' Stands in for the maker's library WINDAZ4: the dialogs that find or create a company's .dat file.
+Imports System.Drawing
+
+Namespace Controles
+    Public Enum RenrovanMessageBoxButtons
+        Empresa
+        CrearImportarCancelar
+    End Enum
+
+    Public Enum RenrovanDialogResult
+        Cancelar
+        BtnEmpresa
+        BtnSelectDat
+        Crear
+        Importar
+    End Enum
+
+    ''' <summary>A message box with the button sets of the company configuration; closing it answers Cancelar.</summary>
+    Public Class RenrovanMessagebox
+        Public Shared Function Show(texto As String, caption As String, botones As RenrovanMessageBoxButtons, icono As MessageBoxIcon) As RenrovanDialogResult
+            Dim opciones = If(botones = RenrovanMessageBoxButtons.Empresa,
+                {("&Crear empresa", RenrovanDialogResult.BtnEmpresa), ("&Seleccionar DAT", RenrovanDialogResult.BtnSelectDat), ("Cancelar", RenrovanDialogResult.Cancelar)},
+                {("&Crear", RenrovanDialogResult.Crear), ("&Importar", RenrovanDialogResult.Importar), ("Cancelar", RenrovanDialogResult.Cancelar)})
+            Dim resultado = RenrovanDialogResult.Cancelar
+            Using f As New Form With {.Text = If(caption = "", "RENROVAN", caption), .ClientSize = New Size(420, 110), .FormBorderStyle = FormBorderStyle.FixedDialog,
+                                      .StartPosition = FormStartPosition.CenterScreen, .MaximizeBox = False, .MinimizeBox = False}
+                f.Controls.Add(New Label With {.Text = texto, .Location = New Point(12, 12), .Size = New Size(396, 44)})
+                For i = 0 To opciones.Length - 1
+                    Dim opcion = opciones(i)
+                    Dim boton As New Button With {.Text = opcion.Item1, .Location = New Point(12 + i * 136, 66), .Size = New Size(124, 30)}
+                    AddHandler boton.Click, Sub()
+                                                resultado = opcion.Item2
+                                                f.Close()
+                                            End Sub
+                    f.Controls.Add(boton)
+                    If opcion.Item2 = RenrovanDialogResult.Cancelar Then f.CancelButton = boton
+                Next
+                f.ShowDialog()
+            End Using
+            Return resultado
+        End Function
+    End Class
+
+    Namespace Formularios
+        ''' <summary>Asks the company's number, SQL server, user and password and writes RENROVAN<nnn>.dat in the current folder.</summary>
+        Public Class frmCreateIni
+            Inherits Form
+
+            Private ReadOnly campos As New Dictionary(Of String, TextBox)
+            Public Property Ini As String = String.Empty
+
+            Public Sub New()
+                Text = "Crear configuración"
+                ClientSize = New Size(320, 170)
+                FormBorderStyle = FormBorderStyle.FixedDialog
+                StartPosition = FormStartPosition.CenterScreen
+                For Each nombre In {"Empresa", "Servidor", "Usuario", "Password"}
+                    Controls.Add(New Label With {.Text = nombre, .Location = New Point(12, 15 + campos.Count * 30), .AutoSize = True})
+                    Dim caja As New TextBox With {.Name = "txt" & nombre, .Location = New Point(100, 12 + campos.Count * 30), .Width = 200, .UseSystemPasswordChar = nombre = "Password"}
+                    campos(nombre) = caja
+                    Controls.Add(caja)
+                Next
+                Dim aceptar As New Button With {.Text = "Aceptar", .Location = New Point(144, 132)}
+                Dim cancelar As New Button With {.Text = "Cancelar", .Location = New Point(225, 132), .DialogResult = DialogResult.Cancel}
+                AddHandler aceptar.Click, AddressOf Aceptar_Click
+                Controls.AddRange({aceptar, cancelar})
+                AcceptButton = aceptar
+                CancelButton = cancelar
+            End Sub
+
+            Private Sub Aceptar_Click(sender As Object, e As EventArgs)
+                Dim empresa As Integer
+                If Not Integer.TryParse(campos("Empresa").Text, empresa) OrElse empresa < 0 OrElse campos("Servidor").Text.Trim().Length = 0 Then
+                    MessageBox.Show("Indique el número de empresa y el servidor", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    Return
+                End If
+                Ini = Path.Combine(Directory.GetCurrentDirectory(), $"RENROVAN{empresa:D3}.dat")
+                Miscelaneas.EscribirIni(Ini, empresa, campos("Servidor").Text.Trim(), campos("Usuario").Text.Trim(), campos("Password").Text)
+                DialogResult = DialogResult.OK
+            End Sub
+        End Class
+
+        ''' <summary>
+        ''' Lists the RENROVAN*.dat files of the program's folder (its parent for a program in a
+        ''' "Backuper" folder) to pick one; SelectedIni stays empty when closed without a choice.
+        ''' </summary>
+        Public Class frmSeleccionarEmpresa
+            Inherits Form
+
+            Private ReadOnly lista As New ListBox With {.Location = New Point(12, 12), .Size = New Size(296, 120)}
+            Public Property SelectedIni As String = String.Empty
+
+            Public Sub New()
+                Text = "Seleccionar empresa"
+                ClientSize = New Size(320, 180)
+                FormBorderStyle = FormBorderStyle.FixedDialog
+                StartPosition = FormStartPosition.CenterScreen
+                Dim carpeta = Path.GetDirectoryName(Reflection.Assembly.GetEntryAssembly().Location)
+                If carpeta.EndsWith("Backuper") Then carpeta = Directory.GetParent(carpeta).FullName
+                lista.Items.AddRange(Directory.GetFiles(carpeta, "RENROVAN*.dat").OrderBy(Function(f) f).ToArray())
+                If lista.Items.Count > 0 Then lista.SelectedIndex = 0
+                Dim aceptar As New Button With {.Text = "Aceptar", .Location = New Point(144, 142)}
+                Dim cancelar As New Button With {.Text = "Cancelar", .Location = New Point(225, 142), .DialogResult = DialogResult.Cancel}
+                AddHandler aceptar.Click, Sub()
+                                              SelectedIni = CStr(lista.SelectedItem)
+                                              DialogResult = DialogResult.OK
+                                          End Sub
+                Controls.AddRange({lista, aceptar, cancelar})
+                AcceptButton = aceptar
+                CancelButton = cancelar
+            End Sub
+        End Class
+    End Namespace
+End Namespace
