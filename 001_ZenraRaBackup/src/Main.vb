@@ -168,7 +168,7 @@ Module Main
             Console.Success("Backup finalizado" + Environment.NewLine)
             Environment.ExitCode = ExitCodes.OK
         Else
-            Environment.ExitCode = ExitCodes.Backup
+            If Environment.ExitCode = ExitCodes.OK Then Environment.ExitCode = ExitCodes.Backup
         End If
 
     End Sub

@@ -374,7 +374,7 @@ Namespace ZenraRa2
             If dt Is Nothing Then Throw New DataException(MessageError)
             If dt.Rows.Count = 0 Then Return String.Empty
             Dim filas = dt.Rows.Cast(Of DataRow).Select(Function(r) "(" & String.Join(",", r.ItemArray.Select(AddressOf Literal)) & ")")
-            Return $"INSERT INTO {tabla}({String.Join(",", dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))}){vbCrLf}VALUES {String.Join("," & vbCrLf, filas)}{vbCrLf}"
+            Return $"INSERT INTO {tabla}({String.Join(",", dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))}){Environment.NewLine}VALUES {String.Join("," & Environment.NewLine, filas)}{Environment.NewLine}"
         End Function
 
         Private Shared Function Literal(valor As Object) As String
