@@ -52,13 +52,15 @@ Public Class Entorno
         End Using
     End Function
 
-    ''' <summary>Waits for a window with that title and sends it keys (xdotool key names) or text.</summary>
+    ''' <summary>Waits for a window with that title (Nothing: the focused one) and sends it keys (xdotool key names) or text.</summary>
     Public Shared Sub Teclear(titulo As String, ParamArray acciones As String())
-        Dim buscar = Process.Start(New ProcessStartInfo("xdotool", $"search --sync --onlyvisible --name ""{titulo}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Dim ventana = buscar.StandardOutput.ReadLine()
-        buscar.WaitForExit()
-        Threading.Thread.Sleep(1000)
-        Process.Start("xdotool", $"windowfocus --sync {ventana}").WaitForExit()
+        If titulo IsNot Nothing Then
+            Dim buscar = Process.Start(New ProcessStartInfo("xdotool", $"search --sync --onlyvisible --name ""{titulo}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Dim ventana = buscar.StandardOutput.ReadLine()
+            buscar.WaitForExit()
+            Threading.Thread.Sleep(1000)
+            Process.Start("xdotool", $"windowfocus --sync {ventana}").WaitForExit()
+        End If
         For Each accion In acciones
             Process.Start("xdotool", If(accion.StartsWith("type "), $"type ""{accion.Substring(5)}""", $"key {accion}")).WaitForExit()
             Threading.Thread.Sleep(200)

@@ -72,6 +72,25 @@ Public Class UpdaterTests
         Assert.Equal(codigo, r.Codigo)
     End Sub
 
+    <Theory>
+    <InlineData("RENROVAN001.dat", 0)>
+    <InlineData("copia.dat", 22)>
+    Public Sub SinDatSeImportaUnoSalvoQueYaExista(nombre As String, codigo As Integer)
+        Dim programa = Instalar()
+        Dim carpeta = Path.GetDirectoryName(programa)
+        Dim importado = Path.Combine(Path.GetDirectoryName(carpeta), "importar", nombre)
+        Directory.CreateDirectory(Path.GetDirectoryName(importado))
+        File.Move(Path.Combine(carpeta, "RENROVAN001.dat"), importado)
+        File.WriteAllText(Path.Combine(carpeta, "copia.dat"), "")
+        Dim r = Entorno.Correr(programa, "-pant -noback", Sub()
+                                                             Entorno.Teclear("RENROVAN", "alt+i")
+                                                             Entorno.Teclear("Importar", "type " & importado, "Return")
+                                                             If codigo = 22 Then Threading.Thread.Sleep(2000) : Entorno.Teclear(Nothing, "Return")
+                                                         End Sub)
+        Assert.Equal(codigo, r.Codigo)
+        Assert.Equal(codigo = 0, File.Exists(Path.Combine(carpeta, "RENROVAN001.dat")))
+    End Sub
+
     <Fact>
     Public Sub LosErroresDeConfiguracionTerminanConSuCodigo()
         Assert.Equal(12, Entorno.Correr(Instalar("mala"), "-noback").Codigo)

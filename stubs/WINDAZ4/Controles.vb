@@ -15,9 +15,15 @@ Namespace Controles
         Importar
     End Enum
 
-    ''' <summary>A message box with the button sets of the company configuration; closing it answers Cancelar.</summary>
+    ''' <summary>
+    ''' A message box with the button sets of the company configuration; closing it answers Cancelar.
+    ''' These dialogs serve console programs: they leave no Windows Forms synchronization context on the
+    ''' thread, so a program that then blocks on its own async work doesn't wait on a message loop that
+    ''' no longer runs.
+    ''' </summary>
     Public Class RenrovanMessagebox
         Public Shared Function Show(texto As String, caption As String, botones As RenrovanMessageBoxButtons, icono As MessageBoxIcon) As RenrovanDialogResult
+            WindowsFormsSynchronizationContext.AutoInstall = False
             Dim opciones = If(botones = RenrovanMessageBoxButtons.Empresa,
                 {("&Crear empresa", RenrovanDialogResult.BtnEmpresa), ("&Seleccionar DAT", RenrovanDialogResult.BtnSelectDat), ("Cancelar", RenrovanDialogResult.Cancelar)},
                 {("&Crear", RenrovanDialogResult.Crear), ("&Importar", RenrovanDialogResult.Importar), ("Cancelar", RenrovanDialogResult.Cancelar)})
@@ -48,6 +54,10 @@ Namespace Controles
 
             Private ReadOnly campos As New Dictionary(Of String, TextBox)
             Public Property Ini As String = String.Empty
+
+            Shared Sub New()
+                WindowsFormsSynchronizationContext.AutoInstall = False
+            End Sub
 
             Public Sub New()
                 Text = "Crear configuración"
@@ -89,6 +99,10 @@ Namespace Controles
 
             Private ReadOnly lista As New ListBox With {.Location = New Point(12, 12), .Size = New Size(296, 120)}
             Public Property SelectedIni As String = String.Empty
+
+            Shared Sub New()
+                WindowsFormsSynchronizationContext.AutoInstall = False
+            End Sub
 
             Public Sub New()
                 Text = "Seleccionar empresa"
