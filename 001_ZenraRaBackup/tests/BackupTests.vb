@@ -95,6 +95,7 @@ Public Class BackupTests
         Assert.Equal(0, Entorno.Correr(programa, "-local").Codigo)
         Assert.Equal(0, Entorno.Correr(programa, "-local -nombre ""copia manual""").Codigo)
         Assert.Equal({$"XYZ_{Hoy}.sql", "copia manual.sql"}, Directory.GetFiles(Path.Combine(Path.GetDirectoryName(programa), "Backup")).Select(Function(f) Path.GetFileName(f)).OrderByDescending(Function(f) f))
+        Assert.Empty(Directory.GetFiles(Ftp))
     End Sub
 
     <Theory>

@@ -221,10 +221,11 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
-    Public Sub ElLauncherYStopEsperanEnter()
+    Public Sub ElLauncherKeepopenYStopEsperanEnter()
         Assert.Contains("Grupos verificados correctamente" & Environment.NewLine & "Presione Enter para continuar...", Correr("-pant -noback -stop").Salida)
         Dim r = Correr("-pant -noback -launcher")
         Assert.DoesNotContain("Grupos verificados correctamente" & Environment.NewLine & "Presione Enter", r.Salida)
         Assert.EndsWith("Actualización finalizada" & Environment.NewLine & Environment.NewLine & "Presione Enter para continuar..." & Environment.NewLine, r.Salida)
+        Assert.EndsWith("Presione Enter para continuar..." & Environment.NewLine & "Presione Enter para continuar..." & Environment.NewLine, Correr("-pant -noback -stop -keepopen").Salida)
     End Sub
 End Class
