@@ -16,20 +16,45 @@ Namespace Controles
     End Enum
 
     ''' <summary>
-    ''' A message box with the button sets of the company configuration; closing it answers Cancelar.
-    ''' These dialogs serve console programs: they leave no Windows Forms synchronization context on the
-    ''' thread, so a program that then blocks on its own async work doesn't wait on a message loop that
-    ''' no longer runs.
+    ''' The fixed dialog of these forms. They serve console programs: they leave no Windows Forms
+    ''' synchronization context on the thread, so a program that then blocks on its own async work
+    ''' doesn't wait on a message loop that no longer runs.
     ''' </summary>
+    Public Class Dialogo
+        Inherits Form
+
+        Shared Sub New()
+            WindowsFormsSynchronizationContext.AutoInstall = False
+        End Sub
+
+        Public Sub New(titulo As String, ancho As Integer, alto As Integer)
+            Text = titulo
+            ClientSize = New Size(ancho, alto)
+            FormBorderStyle = FormBorderStyle.FixedDialog
+            StartPosition = FormStartPosition.CenterScreen
+            MaximizeBox = False
+            MinimizeBox = False
+        End Sub
+
+        ''' <summary>Adds Aceptar, which runs aceptar, and Cancelar at the bottom right.</summary>
+        Protected Sub AgregarBotones(aceptar As Action)
+            Dim botonAceptar As New Button With {.Text = "Aceptar", .Location = New Point(ClientSize.Width - 176, ClientSize.Height - 38)}
+            Dim botonCancelar As New Button With {.Text = "Cancelar", .Location = New Point(ClientSize.Width - 95, ClientSize.Height - 38), .DialogResult = DialogResult.Cancel}
+            AddHandler botonAceptar.Click, Sub() aceptar()
+            Controls.AddRange({botonAceptar, botonCancelar})
+            AcceptButton = botonAceptar
+            CancelButton = botonCancelar
+        End Sub
+    End Class
+
+    ''' <summary>A message box with the button sets of the company configuration; closing it answers Cancelar.</summary>
     Public Class RenrovanMessagebox
         Public Shared Function Show(texto As String, caption As String, botones As RenrovanMessageBoxButtons, icono As MessageBoxIcon) As RenrovanDialogResult
-            WindowsFormsSynchronizationContext.AutoInstall = False
             Dim opciones = If(botones = RenrovanMessageBoxButtons.Empresa,
                 {("&Crear empresa", RenrovanDialogResult.BtnEmpresa), ("&Seleccionar DAT", RenrovanDialogResult.BtnSelectDat), ("Cancelar", RenrovanDialogResult.Cancelar)},
                 {("&Crear", RenrovanDialogResult.Crear), ("&Importar", RenrovanDialogResult.Importar), ("Cancelar", RenrovanDialogResult.Cancelar)})
             Dim resultado = RenrovanDialogResult.Cancelar
-            Using f As New Form With {.Text = If(caption = "", "RENROVAN", caption), .ClientSize = New Size(420, 110), .FormBorderStyle = FormBorderStyle.FixedDialog,
-                                      .StartPosition = FormStartPosition.CenterScreen, .MaximizeBox = False, .MinimizeBox = False}
+            Using f As New Dialogo(If(caption = "", "RENROVAN", caption), 420, 110)
                 f.Controls.Add(New Label With {.Text = texto, .Location = New Point(12, 12), .Size = New Size(396, 44)})
                 For i = 0 To opciones.Length - 1
                     Dim opcion = opciones(i)
@@ -50,35 +75,23 @@ Namespace Controles
     Namespace Formularios
         ''' <summary>Asks the company's number, SQL server, user and password and writes RENROVAN<nnn>.dat in the current folder.</summary>
         Public Class frmCreateIni
-            Inherits Form
+            Inherits Dialogo
 
             Private ReadOnly campos As New Dictionary(Of String, TextBox)
             Public Property Ini As String = String.Empty
 
-            Shared Sub New()
-                WindowsFormsSynchronizationContext.AutoInstall = False
-            End Sub
-
             Public Sub New()
-                Text = "Crear configuración"
-                ClientSize = New Size(320, 170)
-                FormBorderStyle = FormBorderStyle.FixedDialog
-                StartPosition = FormStartPosition.CenterScreen
+                MyBase.New("Crear configuración", 320, 170)
                 For Each nombre In {"Empresa", "Servidor", "Usuario", "Password"}
                     Controls.Add(New Label With {.Text = nombre, .Location = New Point(12, 15 + campos.Count * 30), .AutoSize = True})
                     Dim caja As New TextBox With {.Name = "txt" & nombre, .Location = New Point(100, 12 + campos.Count * 30), .Width = 200, .UseSystemPasswordChar = nombre = "Password"}
                     campos(nombre) = caja
                     Controls.Add(caja)
                 Next
-                Dim aceptar As New Button With {.Text = "Aceptar", .Location = New Point(144, 132)}
-                Dim cancelar As New Button With {.Text = "Cancelar", .Location = New Point(225, 132), .DialogResult = DialogResult.Cancel}
-                AddHandler aceptar.Click, AddressOf Aceptar_Click
-                Controls.AddRange({aceptar, cancelar})
-                AcceptButton = aceptar
-                CancelButton = cancelar
+                AgregarBotones(AddressOf Aceptar)
             End Sub
 
-            Private Sub Aceptar_Click(sender As Object, e As EventArgs)
+            Private Sub Aceptar()
                 Dim empresa As Integer
                 If Not Integer.TryParse(campos("Empresa").Text, empresa) OrElse empresa < 0 OrElse campos("Servidor").Text.Trim().Length = 0 Then
                     MessageBox.Show("Indique el número de empresa y el servidor", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -95,33 +108,22 @@ Namespace Controles
         ''' "Backuper" folder) to pick one; SelectedIni stays empty when closed without a choice.
         ''' </summary>
         Public Class frmSeleccionarEmpresa
-            Inherits Form
+            Inherits Dialogo
 
             Private ReadOnly lista As New ListBox With {.Location = New Point(12, 12), .Size = New Size(296, 120)}
             Public Property SelectedIni As String = String.Empty
 
-            Shared Sub New()
-                WindowsFormsSynchronizationContext.AutoInstall = False
-            End Sub
-
             Public Sub New()
-                Text = "Seleccionar empresa"
-                ClientSize = New Size(320, 180)
-                FormBorderStyle = FormBorderStyle.FixedDialog
-                StartPosition = FormStartPosition.CenterScreen
+                MyBase.New("Seleccionar empresa", 320, 180)
                 Dim carpeta = Path.GetDirectoryName(Reflection.Assembly.GetEntryAssembly().Location)
                 If carpeta.EndsWith("Backuper") Then carpeta = Directory.GetParent(carpeta).FullName
                 lista.Items.AddRange(Directory.GetFiles(carpeta, "RENROVAN*.dat").OrderBy(Function(f) f).ToArray())
                 If lista.Items.Count > 0 Then lista.SelectedIndex = 0
-                Dim aceptar As New Button With {.Text = "Aceptar", .Location = New Point(144, 142)}
-                Dim cancelar As New Button With {.Text = "Cancelar", .Location = New Point(225, 142), .DialogResult = DialogResult.Cancel}
-                AddHandler aceptar.Click, Sub()
-                                              SelectedIni = CStr(lista.SelectedItem)
-                                              DialogResult = DialogResult.OK
-                                          End Sub
-                Controls.AddRange({lista, aceptar, cancelar})
-                AcceptButton = aceptar
-                CancelButton = cancelar
+                Controls.Add(lista)
+                AgregarBotones(Sub()
+                                   SelectedIni = CStr(lista.SelectedItem)
+                                   DialogResult = DialogResult.OK
+                               End Sub)
             End Sub
         End Class
     End Namespace
