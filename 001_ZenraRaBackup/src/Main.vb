@@ -30,6 +30,7 @@ Module Main
     Private subeArchivo As Boolean = True
     Private abreArchivo As Boolean = False
     Private nombreArchivo As String = String.Empty
+    Private empresa As String = Nothing
 
     <STAThread>
     Public Sub Execute()
@@ -233,7 +234,6 @@ Module Main
     Private Function PrepararArchivo(ByRef oCon As SqlConnection) As String
         Dim parametrosLogica As WINDAZ4.ParametrosLogica
         Dim fileName As String
-        Dim empresa As String
 
         Try
             Console.Info("Preparando archivo de backup")
@@ -319,7 +319,11 @@ Module Main
 
             archivos = Directory.GetFiles(ubicacion, "*.sql")
             Do While archivos.Count > My.Settings.TamañoHistorial
-                File.Delete(archivos.OrderBy(Function(x) DateTime.ParseExact(Path.GetFileNameWithoutExtension(x).Substring(4, 8), "yyyyMMdd", New System.Globalization.CultureInfo("es-AR"))).First())
+                File.Delete(archivos.OrderBy(Function(x)
+                                                 Dim fecha As DateTime
+                                                 If DateTime.TryParseExact(Path.GetFileNameWithoutExtension(x).Split("_"c).Last(), "yyyyMMdd", New System.Globalization.CultureInfo("es-AR"), Globalization.DateTimeStyles.None, fecha) Then Return fecha
+                                                 Return File.GetLastWriteTime(x)
+                                             End Function).First())
                 archivos = Directory.GetFiles(ubicacion, "*.sql")
             Loop
 
@@ -391,7 +395,9 @@ Module Main
                         For Each oParametro As DataRow In oParams.Rows
                             selParams &= "("
                             For Each oCampo As DataColumn In oParams.Columns
-                                selParams &= FormatearCampo(oParametro(oCampo)) & ","
+                                If oCampo.ColumnName.Length <= 5 OrElse Not oCampo.ColumnName.EndsWith("_DES") Then
+                                    selParams &= FormatearCampo(oParametro(oCampo)) & ","
+                                End If
                             Next
                             selParams = selParams.Remove(selParams.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -401,7 +407,9 @@ Module Main
                         For Each oDet As DataRow In oDets.Rows
                             selDets &= "("
                             For Each oCampo As DataColumn In oDets.Columns
-                                selDets &= FormatearCampo(oDet(oCampo)) & ","
+                                If oCampo.ColumnName.Length <= 5 OrElse Not oCampo.ColumnName.EndsWith("_DES") Then
+                                    selDets &= FormatearCampo(oDet(oCampo)) & ","
+                                End If
                             Next
                             selDets = selDets.Remove(selDets.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -411,7 +419,9 @@ Module Main
                         For Each oTot As DataRow In oTots.Rows
                             selTots &= "("
                             For Each oCampo As DataColumn In oTots.Columns
-                                selTots &= FormatearCampo(oTot(oCampo)) & ","
+                                If oCampo.ColumnName.Length <= 5 OrElse Not oCampo.ColumnName.EndsWith("_DES") Then
+                                    selTots &= FormatearCampo(oTot(oCampo)) & ","
+                                End If
                             Next
                             selTots = selTots.Remove(selTots.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -421,7 +431,9 @@ Module Main
                         For Each oImp As DataRow In oImps.Rows
                             selImps &= "("
                             For Each oCampo As DataColumn In oImps.Columns
-                                selImps &= FormatearCampo(oImp(oCampo)) & ","
+                                If oCampo.ColumnName.Length <= 5 OrElse Not oCampo.ColumnName.EndsWith("_DES") Then
+                                    selImps &= FormatearCampo(oImp(oCampo)) & ","
+                                End If
                             Next
                             selImps = selImps.Remove(selImps.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -431,7 +443,9 @@ Module Main
                         For Each oBot As DataRow In oBots.Rows
                             selBots &= "("
                             For Each oCampo As DataColumn In oBots.Columns
-                                selBots &= FormatearCampo(oBot(oCampo)) & ","
+                                If oCampo.ColumnName.Length <= 5 OrElse Not oCampo.ColumnName.EndsWith("_DES") Then
+                                    selBots &= FormatearCampo(oBot(oCampo)) & ","
+                                End If
                             Next
                             selBots = selBots.Remove(selBots.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -591,7 +605,9 @@ Module Main
                         For Each oParametro As DataRow In oParams.Rows
                             selParams &= "("
                             For Each oCampo As DataColumn In oParams.Columns
-                                selParams &= FormatearCampo(oParametro(oCampo)) & ","
+                                If oCampo.ColumnName.Length <= 5 OrElse Not oCampo.ColumnName.EndsWith("_DES") Then
+                                    selParams &= FormatearCampo(oParametro(oCampo)) & ","
+                                End If
                             Next
                             selParams = selParams.Remove(selParams.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -601,7 +617,9 @@ Module Main
                         For Each oCampo As DataRow In oCampos.Rows
                             selcampos &= "("
                             For Each oColumna As DataColumn In oCampos.Columns
-                                selcampos &= FormatearCampo(oCampo(oColumna)) & ","
+                                If oColumna.ColumnName.Length <= 5 OrElse Not oColumna.ColumnName.EndsWith("_DES") Then
+                                    selcampos &= FormatearCampo(oCampo(oColumna)) & ","
+                                End If
                             Next
                             selcampos = selcampos.Remove(selcampos.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -611,7 +629,9 @@ Module Main
                         For Each oBot As DataRow In oBots.Rows
                             selBots &= "("
                             For Each oColumna As DataColumn In oBots.Columns
-                                selBots &= FormatearCampo(oBot(oColumna)) & ","
+                                If oColumna.ColumnName.Length <= 5 OrElse Not oColumna.ColumnName.EndsWith("_DES") Then
+                                    selBots &= FormatearCampo(oBot(oColumna)) & ","
+                                End If
                             Next
                             selBots = selBots.Remove(selBots.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -621,7 +641,9 @@ Module Main
                         For Each oImp As DataRow In oImps.Rows
                             selImps &= "("
                             For Each oColumna As DataColumn In oImps.Columns
-                                selImps &= FormatearCampo(oImp(oColumna)) & ","
+                                If oColumna.ColumnName.Length <= 5 OrElse Not oColumna.ColumnName.EndsWith("_DES") Then
+                                    selImps &= FormatearCampo(oImp(oColumna)) & ","
+                                End If
                             Next
                             selImps = selImps.Remove(selImps.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -762,7 +784,9 @@ Module Main
                         For Each oParametro As DataRow In oParams.Rows
                             selParams &= "("
                             For Each oCampo As DataColumn In oParams.Columns
-                                selParams &= FormatearCampo(oParametro(oCampo)) & ","
+                                If oCampo.ColumnName.Length <= 5 OrElse Not oCampo.ColumnName.EndsWith("_DES") Then
+                                    selParams &= FormatearCampo(oParametro(oCampo)) & ","
+                                End If
                             Next
                             selParams = selParams.Remove(selParams.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -772,7 +796,9 @@ Module Main
                         For Each oBot As DataRow In oBots.Rows
                             selBots &= "("
                             For Each oCampo As DataColumn In oBots.Columns
-                                selBots &= FormatearCampo(oBot(oCampo)) & ","
+                                If oCampo.ColumnName.Length <= 5 OrElse Not oCampo.ColumnName.EndsWith("_DES") Then
+                                    selBots &= FormatearCampo(oBot(oCampo)) & ","
+                                End If
                             Next
                             selBots = selBots.Remove(selBots.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -880,7 +906,9 @@ Module Main
                         For Each oPantalla As DataRow In oPantallas.Rows
                             selPantallas &= "("
                             For Each oCampo As DataColumn In oPantallas.Columns
-                                selPantallas &= FormatearCampo(oPantalla(oCampo)) & ","
+                                If oCampo.ColumnName.Length <= 5 OrElse Not oCampo.ColumnName.EndsWith("_DES") Then
+                                    selPantallas &= FormatearCampo(oPantalla(oCampo)) & ","
+                                End If
                             Next
                             selPantallas = selPantallas.Remove(selPantallas.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -1025,6 +1053,8 @@ Module Main
                             ' Agrego la creación del grupo en el script
                             StreamWriter.WriteLine("/****** GRUPOS ******/")
                             StreamWriter.WriteLine(dlogica.ScriptInsert_GenerarGrupo(grupoSel))
+                        Else
+                            Throw New ArgumentException(String.Format("No existe el grupo {0}", grupo))
                         End If
                     End If
                 End If
@@ -1099,7 +1129,9 @@ Module Main
                         For Each rowMenu As DataRow In dtMenu.Rows
                             menus &= "("
                             For Each col As DataColumn In dtMenu.Columns
-                                menus &= FormatearCampo(rowMenu(col)) & ","
+                                If col.ColumnName.Length <= 5 OrElse Not col.ColumnName.EndsWith("_DES") Then
+                                    menus &= FormatearCampo(rowMenu(col)) & ","
+                                End If
                             Next
                             menus = menus.Remove(menus.Length - 1) & ")," & Environment.NewLine
                         Next
@@ -1163,23 +1195,25 @@ Module Main
             Dim fInfo As New FileInfo(filename)
 
             ' Streams: Source and Upload Destination
-            Dim fStream As FileStream = fInfo.OpenRead()
-            Dim fLength = fStream.Length
-            Dim uploadStream As Stream = request.GetRequestStream
+            Using fStream As FileStream = fInfo.OpenRead()
+                Dim fLength = fStream.Length
+                Using uploadStream As Stream = request.GetRequestStream
 
-            ' Stream the data in 1KB at a time
-            Do While bytesRead >= 1
-                bytesRead = fStream.Read(buffer, 0, 1024)
-                If bytesRead > 0 Then
-                    uploadStream.Write(buffer, 0, bytesRead)
-                    totalBytes += bytesRead
+                    ' Stream the data in 1KB at a time
+                    Do While bytesRead >= 1
+                        bytesRead = fStream.Read(buffer, 0, 1024)
+                        If bytesRead > 0 Then
+                            uploadStream.Write(buffer, 0, bytesRead)
+                            totalBytes += bytesRead
 
-                End If
-            Loop
+                        End If
+                    Loop
 
-            ' Terminar y cerrar streams
-            uploadStream.Close()
-            fStream.Close()
+                    ' Terminar y cerrar streams
+                    uploadStream.Close()
+                    fStream.Close()
+                End Using
+            End Using
 
             ' Levanta la lista del FTP
             Dim listado As New List(Of String)
@@ -1190,7 +1224,7 @@ Module Main
                 ' Levanta el archivo uno por uno
                 While streamReader.Peek() <> -1
                     Dim archivo As String = streamReader.ReadLine
-                    If archivo.StartsWith(GlobalVars.nEmpresa.ToString("D3")) Then
+                    If archivo.StartsWith(If(empresa, GlobalVars.nEmpresa.ToString("D3"))) Then
                         listado.Add(archivo)
                     End If
                 End While
@@ -1199,7 +1233,7 @@ Module Main
 
             ' Si tiene más del máximo, borra el más viejo
             listado.Sort()
-            Do While listado.Count > My.Settings.TamañoHistorial
+            Do While My.Settings.TamañoHistorial >= 0 AndAlso listado.Count > My.Settings.TamañoHistorial
                 Dim itemBorrar As String
                 itemBorrar = listado.First
                 Dim request2 As FtpWebRequest = CrearFTPRequest(New Uri(My.Settings.UrlBaseFTP & itemBorrar), "DELE")
@@ -1227,7 +1261,7 @@ Module Main
         ElseIf TypeOf (campo) Is DateTime Then
             Return "N'" & DirectCast(campo, DateTime).ToString("yyyy-MM-dd HH:mm:ss") & "'"
         End If
-        Return campo
+        Return Convert.ToString(campo, Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Private Function CrearFTPRequest(url As Uri, tipo As String) As FtpWebRequest
@@ -1235,7 +1269,7 @@ Module Main
         nRequest.Method = tipo
         nRequest.EnableSsl = False
         nRequest.UsePassive = True
-        nRequest.Credentials = New NetworkCredential("ftpbackup", "<FTP_PASSWORD>")
+        nRequest.Credentials = New NetworkCredential(My.Settings.UsuarioFTP, My.Settings.PasswordFTP)
         nRequest.UseBinary = True
         nRequest.UsePassive = True
         Return nRequest
@@ -1286,9 +1320,13 @@ Module Main
                             importDialog.SupportMultiDottedExtensions = True
                             importDialog.Title = "Importar configuración"
                             If importDialog.ShowDialog <> DialogResult.Cancel Then
-                                If Not File.Exists(importDialog.SafeFileName) Then
-                                    File.Copy(importDialog.FileName, importDialog.SafeFileName)
-                                    ini = importDialog.SafeFileName
+                                ' Se copia a la carpeta donde se buscan los DAT
+                                Dim destino As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
+                                If destino.EndsWith("Backuper") Then destino = Directory.GetParent(destino).FullName
+                                destino = Path.Combine(destino, importDialog.SafeFileName)
+                                If Not File.Exists(destino) Then
+                                    File.Copy(importDialog.FileName, destino)
+                                    ini = destino
                                 Else
                                     MessageBox.Show("El archivo especificado ya existe en la carpeta de la aplicación", "", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                     Environment.ExitCode = ExitCodes.YaExiste

@@ -147,6 +147,55 @@ Public Class BackupTests
     End Sub
 
     <Fact>
+    Public Sub UnHistorialNegativoNoBorraNadaDelFtp()
+        Dim programa = Instalar()
+        Dim config = programa & ".config"
+        File.WriteAllText(config, File.ReadAllText(config).Replace("<value>10</value>", "<value>-1</value>"))
+        File.WriteAllText(Path.Combine(Ftp, "001_20200101.sql"), "")
+        Assert.Equal(0, Entorno.Correr(programa, "").Codigo)
+        Assert.Equal({"001_20200101.sql", $"001_{Hoy}.sql"}, Directory.GetFiles(Ftp).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+    End Sub
+
+    <Fact>
+    Public Sub ElHistorialLocalLeeLaFechaConUnCodigoDeOtroLargo()
+        Entorno.Ejecutar("INSERT INTO dbo.RENROVAN_PARAMETROS VALUES ('WZENRARA_EMPRESA_BACKUP', 'C', 'ABCD')")
+        Dim programa = Instalar()
+        Dim config = programa & ".config"
+        File.WriteAllText(config, File.ReadAllText(config).Replace("<value>10</value>", "<value>1</value>"))
+        Dim local = Path.Combine(Path.GetDirectoryName(programa), "Backup")
+        Directory.CreateDirectory(local)
+        File.WriteAllText(Path.Combine(local, "ABCD_20200101.sql"), "")
+        Assert.Equal(0, Entorno.Correr(programa, "").Codigo)
+        Assert.Equal({$"ABCD_{Hoy}.sql"}, Directory.GetFiles(local).Select(Function(f) Path.GetFileName(f)))
+    End Sub
+
+    <Fact>
+    Public Sub LaSubidaUsaLaCuentaFtpDeLaConfiguracion()
+        Dim programa = Instalar()
+        Dim config = programa & ".config"
+        File.WriteAllText(config, File.ReadAllText(config).Replace("<value>ftpbackup</value>", "<value>otro</value>"))
+        Dim r = Entorno.Correr(programa, "")
+        Assert.Equal(5, r.Codigo)
+        Assert.Contains("Error subiendo el archivo al FTP", r.Salida)
+        Assert.Empty(Directory.GetFiles(Ftp))
+    End Sub
+
+    <Fact>
+    Public Sub LosHijosOmitenLasDescripcionesYLosDecimalesLlevanPunto()
+        Entorno.Ejecutar("ALTER TABLE dbo.renrovan_consultas_parametros ADD ""CP_IMPORTE"" numeric(10,2), ADD ""CP_TIPO_DES"" varchar(20);
+                          UPDATE dbo.renrovan_consultas_parametros SET ""CP_IMPORTE"" = 1.5, ""CP_TIPO_DES"" = 'Fecha'")
+        Environment.SetEnvironmentVariable("LC_ALL", "es_AR.UTF-8")
+        Try
+            Dim programa = Instalar()
+            Assert.Equal(0, Entorno.Correr(programa, "-local -con").Codigo)
+            Assert.Contains("VALUES (-1,1,N'desde',1.50)," & Environment.NewLine & "(-1,2,N'hasta',1.50)", Script(programa, $"001_{Hoy}.sql"))
+        Finally
+            Environment.SetEnvironmentVariable("LC_ALL", Nothing)
+            Entorno.Ejecutar("ALTER TABLE dbo.renrovan_consultas_parametros DROP ""CP_IMPORTE"", DROP ""CP_TIPO_DES""")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LosNivelesMuestranMasYStopPausa()
         Dim programa = Instalar()
         Assert.DoesNotContain("Buscando información", Entorno.Correr(programa, "-local").Salida)

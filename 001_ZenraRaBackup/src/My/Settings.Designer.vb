@@ -18,6 +18,20 @@ Namespace My
                 Return CType(Me("UrlBaseFTP"), String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("ftpbackup")>
+        Public ReadOnly Property UsuarioFTP() As String
+            Get
+                Return CType(Me("UsuarioFTP"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("<FTP_PASSWORD>")>
+        Public ReadOnly Property PasswordFTP() As String
+            Get
+                Return CType(Me("PasswordFTP"), String)
+            End Get
+        End Property
     End Class
 
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute()>
