@@ -35,11 +35,11 @@ Public Class frmPrincipal
         Dim id As Integer? = Nothing
 
         'Obtenemos el ID
-        If chkId.Checked Then
+        If chkId.Enabled AndAlso chkId.Checked Then
             If txtId.Text.Trim.Length = 0 Then
                 MessageBox.Show("Debe especificar un ID si marca la bandera")
                 Return
-            ElseIf Not IsNumeric(txtId.Text) Then
+            ElseIf Not Integer.TryParse(txtId.Text, New Integer) Then
                 MessageBox.Show("El ID especificado no es válido")
                 Return
             End If
@@ -77,7 +77,7 @@ Public Class frmPrincipal
         start.Arguments = argument
         start.WorkingDirectory = IO.Directory.GetCurrentDirectory
 
-        Process.Start(start)
+        Process.Start(start)?.Dispose()
     End Sub
 
     Private Sub frmPincipal_KeyUp(sender As Object, e As KeyEventArgs) Handles MyBase.KeyUp

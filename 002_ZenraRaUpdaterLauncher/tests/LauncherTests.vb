@@ -71,6 +71,7 @@ Public Class LauncherTests
     <Theory>
     <InlineData("", "Debe especificar un ID si marca la bandera")>
     <InlineData("abc", "El ID especificado no es válido")>
+    <InlineData("1.5", "El ID especificado no es válido")>
     <InlineData("-3", "El ID especificado debe ser mayor a 0")>
     Public Sub UnIdInvalidoMuestraSuMensajeYNoIniciaNada(id As String, mensaje As String)
         Dim mensajes As New List(Of String)
