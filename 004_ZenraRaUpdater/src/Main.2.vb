@@ -13,7 +13,7 @@ Partial Module Main
         Console.Info("Inicio de actualización de PRGs")
 
         ' Each PRG gets its own transaction, so a failure on one does not undo the others.
-        For Each oPrg In Await GetPRGsAsync()
+        For Each oPrg In If(Await GetPRGsAsync(), New List(Of Prg))
             Console.Trace2("Analizando PRG {0} - '{1}'", oPrg.P_SISTEMA, oPrg.P_PROCESO)
 
             Dim dtPrgsLocales = oLogicaLocal.PRGsTraerPorSistemaProceso(oPrg.P_SISTEMA, oPrg.P_PROCESO)
@@ -29,8 +29,9 @@ Partial Module Main
                             Console.Info2("Insertando PRG nuevo '{0}' - {1}", oPrg.P_SISTEMA, oPrg.P_PROCESO)
                         Else
                             Console.Info("El PRG '{0}' - {1} no existe en el cliente", oPrg.P_SISTEMA, oPrg.P_PROCESO)
-                            ' Query mode only reports and moves on to the next PRG without writing
-                            ' anything.
+                            ' Query mode only reports, ends the transaction without writing anything
+                            ' and moves on to the next PRG.
+                            oLogicaLocal.CancelarTransaccion(oTransLocal)
                             Continue For
                         End If
 
@@ -54,6 +55,7 @@ Partial Module Main
                             Console.Info2("Actualizando PRG '{0}' - {1}", oPrg.P_SISTEMA, oPrg.P_PROCESO)
                         Else
                             Console.Info("El PRG '{0}' - {1} tiene una actualización pendiente", oPrg.P_SISTEMA, oPrg.P_PROCESO)
+                            oLogicaLocal.CancelarTransaccion(oTransLocal)
                             Continue For
                         End If
 
@@ -95,7 +97,7 @@ Partial Module Main
         oLogicaLocal.InicializarC(oCon)
 
         Console.Info("Inicio de actualización de PreProcesos")
-        For Each oPreProc In Await GetPreProcesosAsync()
+        For Each oPreProc In If(Await GetPreProcesosAsync(), New List(Of ZenraRa2.PreProceso))
             ' Id is nullable: a negative Id is skipped, while a missing Id makes the comparison
             ' Nothing, GetValueOrDefault gives False, and the entry is still processed. For
             ' example, -3 is skipped but Nothing goes on.
@@ -110,6 +112,7 @@ Partial Module Main
                                 Console.Info2("Insertando PreProceso nuevo '{0}' (Id: {1})", oPreProc.Nombre, oPreProc.Id)
                             Else
                                 Console.Info2("El PreProceso '{0}' (Id: {1}) no existe en el cliente", oPreProc.Nombre, oPreProc.Id)
+                                oLogicaLocal.CancelarTransaccion(oTransLocal)
                                 Continue For
                             End If
 
@@ -132,6 +135,7 @@ Partial Module Main
                                     Console.Info2("Actualizando PreProceso '{0}' (Id: {1})", oPreProc.Nombre, oPreProc.Id)
                                 Else
                                     Console.Info2("El PreProceso '{0}' (Id: {1}) tiene una actualización pendiente", oPreProc.Nombre, oPreProc.Id)
+                                    oLogicaLocal.CancelarTransaccion(oTransLocal)
                                     Continue For
                                 End If
 

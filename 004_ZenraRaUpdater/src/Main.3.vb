@@ -22,7 +22,7 @@ Partial Module Main
 
         Console.Info("Inicio de actualización de Pantallas")
         Console.Info("Inicio de actualización de relaciones")
-        Dim tRel As List(Of WINDAZ4.ZenraRa2.Relacion) = Await GetRelacionesAsync()
+        Dim tRel As List(Of WINDAZ4.ZenraRa2.Relacion) = If(Await GetRelacionesAsync(), New List(Of WINDAZ4.ZenraRa2.Relacion))
         ' The four Nothing arguments read every local relation, so the join below can see all of
         ' them.
         Dim tRelLocalTable = oTL.Relaciones_Select(Nothing, Nothing, Nothing, Nothing)
@@ -52,7 +52,7 @@ Partial Module Main
         Next
         Console.Modo = CustomConsole.ModoConsola.Info
 
-        Dim tPantallas As List(Of Pantalla) = Await GetPantallasAsync()
+        Dim tPantallas As List(Of Pantalla) = If(Await GetPantallasAsync(), New List(Of Pantalla))
 
         ' Every screen that finished before a later Exit Function keeps its confirmed transaction;
         ' only the current one is cancelled.
@@ -102,6 +102,7 @@ Partial Module Main
                             Console.Info2("Actualizando pantalla '{0}' (Id: {1})", oPantalla.Nombre, oPantalla.Id)
                         Else
                             Console.Info2("La pantalla '{0}' (Id: {1}) tiene una actualización pendiente", oPantalla.Nombre, oPantalla.Id)
+                            oTL.CancelarTransaccion(oTran)
                             Continue For
                         End If
 
@@ -345,6 +346,7 @@ Partial Module Main
                             Console.Info2("Insertando pantalla nueva '{0}' (Id: {1})", oPantalla.Nombre, oPantalla.Id)
                         Else
                             Console.Info2("La pantalla '{0}' (Id: {1}) no existe en el cliente", oPantalla.Nombre, oPantalla.Id)
+                            oTL.CancelarTransaccion(oTran)
                             Continue For
                         End If
 

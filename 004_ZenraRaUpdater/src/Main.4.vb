@@ -24,7 +24,7 @@ Partial Module Main
 
     Console.Info("Inicio de actualización de Proyectos")
 
-    Dim listProyectos = Await GetProyetosAsync()
+    Dim listProyectos = If(Await GetProyetosAsync(), New List(Of Proyecto))
 
     For Each item In listProyectos
       ' Negative ids from the source are never synced.
@@ -55,6 +55,7 @@ Partial Module Main
               Console.Info2("Insertando proyecto nuevo '{0}' (Id: {1})", item.Nombre, item.Id)
             Else
               Console.Info2("El proyecto '{0}' (Id: {1}) no existe en el cliente", item.Nombre, item.Id)
+              da.CancelarTransaccion(oTran)
               Continue For
             End If
 
@@ -118,6 +119,7 @@ Partial Module Main
               Console.Info2("Actualizando proyecto '{0}' (Id: {1})", item.Nombre, item.Id)
             Else
               Console.Info2("El proyecto '{0}' (Id: {1}) tiene una actualización pendiente", item.Nombre, item.Id)
+              da.CancelarTransaccion(oTran)
               Continue For
             End If
 

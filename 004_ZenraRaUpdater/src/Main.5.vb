@@ -42,7 +42,7 @@ Partial Module Main
         Else
             ' On failure the body is read as the service's error object so that its Message and
             ' MessageDetail can be logged.
-            Dim httpError As HttpErrorMessage = Await response.Content.ReadAsAsync(Of HttpErrorMessage)()
+            Dim httpError As HttpErrorMessage = Await HttpErrorMessage.Leer(response)
             Console.Error2("Ha ocurrido un error al intentar obtener la lista de PRGs desde la API")
             Console.Error3("Mensaje: {0}", httpError.Message)
             Console.Error3("Detalles: {0}", httpError.MessageDetail)
@@ -66,7 +66,7 @@ Partial Module Main
             Console.Debug2("PreProcesos obtenidos correctamente")
             Console.Trace3("Cantidad de PreProcesos totales: {0}", preprocesos.Count.ToString)
         Else
-            Dim httpError As HttpErrorMessage = Await response.Content.ReadAsAsync(Of HttpErrorMessage)()
+            Dim httpError As HttpErrorMessage = Await HttpErrorMessage.Leer(response)
             Console.Error2("Ha ocurrido un error al intentar obtener la lista de PreProcesos desde la API")
             Console.Error3("Mensaje: {0}", httpError.Message)
             Console.Error3("Detalles: {0}", httpError.MessageDetail)
@@ -88,7 +88,7 @@ Partial Module Main
             Console.Debug2("Relaciones obtenidas correctamente")
             Console.Trace3("Cantidad de relaciones totales: {0}", relaciones.Count.ToString)
         Else
-            Dim httpError As HttpErrorMessage = Await response.Content.ReadAsAsync(Of HttpErrorMessage)()
+            Dim httpError As HttpErrorMessage = Await HttpErrorMessage.Leer(response)
             Console.Error2("Ha ocurrido un error al intentar obtener la lista de relaciones desde la API")
             Console.Error3("Mensaje: {0}", httpError.Message)
             Console.Error3("Detalles: {0}", httpError.MessageDetail)

@@ -38,7 +38,7 @@ Partial Module Main
         Else
             ' The error body is read with the Web API formatters and is expected to carry the
             ' Message and MessageDetail fields of a Web API error response.
-            Dim httpError = Await response.Content.ReadAsAsync(Of HttpErrorMessage)
+            Dim httpError = Await HttpErrorMessage.Leer(response)
             Console.Error2("Ha ocurrido un error al intentar obtener la lista de pantallas desde la API")
             Console.Error3("Mensaje: {0}", httpError.Message)
             Console.Error3("Detalles: {0}", httpError.MessageDetail)
@@ -70,7 +70,7 @@ Partial Module Main
             Console.Debug3("Campos obtenidos correctamente")
             Console.Trace4("Cantidad total de campos: {0}", campos.Count.ToString)
         Else
-            Dim httpError = Await response.Content.ReadAsAsync(Of HttpErrorMessage)
+            Dim httpError = Await HttpErrorMessage.Leer(response)
             Console.Error3("Ha ocurrido un error al intentar obtener la lista de campos de pantallas desde la API")
             Console.Error4("Mensaje: {0}", httpError.Message)
             Console.Error4("Detalles: {0}", httpError.MessageDetail)
@@ -102,7 +102,7 @@ Partial Module Main
             Console.Debug3("Subpantallas obtenidas correctamente")
             Console.Trace4("Cantidad total de subpantallas: {0}", subPantallas.Count.ToString)
         Else
-            Dim httpError = Await response.Content.ReadAsAsync(Of HttpErrorMessage)
+            Dim httpError = Await HttpErrorMessage.Leer(response)
             Console.Error3("Ha ocurrido un error al intentar obtener la lista de subpantallas de pantallas desde la API")
             Console.Error4("Mensaje: {0}", httpError.Message)
             Console.Error4("Detalles: {0}", httpError.MessageDetail)
@@ -142,7 +142,7 @@ Partial Module Main
             Console.Debug3("Impresiones obtenidos correctamente")
             Console.Trace4("Cantidad total de impresiones: {0}", impresiones.Count.ToString)
         Else
-            Dim httpError = Await response.Content.ReadAsAsync(Of HttpErrorMessage)
+            Dim httpError = Await HttpErrorMessage.Leer(response)
             Console.Error3("Ha ocurrido un error al intentar obtener la lista de impresiones de pantallas desde la API")
             Console.Error4("Mensaje: {0}", httpError.Message)
             Console.Error4("Detalles: {0}", httpError.MessageDetail)

@@ -25,10 +25,9 @@ Partial Module Main
             Console.Debug3("Botones obtenidos correctamente")
             Console.Trace4("Cantidad total de botones: {0}", botones.Count.ToString)
         Else
-            ' The error body is read with the default Web API formatters, so it must be JSON or
-            ' XML matching HttpErrorMessage. Any other content type makes this call throw instead
-            ' of logging the message.
-            Dim errorMessage As HttpErrorMessage = Await response.Content.ReadAsAsync(Of HttpErrorMessage)
+            ' The error body is read with the default Web API formatters as JSON or XML matching
+            ' HttpErrorMessage. With any other content, its status text is logged as the message.
+            Dim errorMessage As HttpErrorMessage = Await HttpErrorMessage.Leer(response)
             Console.Error3("Ha ocurrido un error al intentar obtener la lista de botones de pantallas desde la API")
             Console.Error4("Mensaje: {0}", errorMessage.Message)
             Console.Error4("Detalles: {0}", errorMessage.MessageDetail)
@@ -52,7 +51,7 @@ Partial Module Main
             Console.Debug3("Graficos obtenidos correctamente")
             Console.Trace4("Cantidad total de graficos: {0}", graficos.Count.ToString)
         Else
-            Dim errorMessage As HttpErrorMessage = Await response.Content.ReadAsAsync(Of HttpErrorMessage)
+            Dim errorMessage As HttpErrorMessage = Await HttpErrorMessage.Leer(response)
             Console.Error3("Ha ocurrido un error al intentar obtener la lista de graficos de pantallas desde la API")
             Console.Error4("Mensaje: {0}", errorMessage.Message)
             Console.Error4("Detalles: {0}", errorMessage.MessageDetail)
@@ -76,7 +75,7 @@ Partial Module Main
             Console.Debug3("Links obtenidos correctamente")
             Console.Trace4("Cantidad total de links: {0}", links.Count.ToString)
         Else
-            Dim errorMessage As HttpErrorMessage = Await response.Content.ReadAsAsync(Of HttpErrorMessage)
+            Dim errorMessage As HttpErrorMessage = Await HttpErrorMessage.Leer(response)
             Console.Error3("Ha ocurrido un error al intentar obtener la lista de links de pantallas desde la API")
             Console.Error4("Mensaje: {0}", errorMessage.Message)
             Console.Error4("Detalles: {0}", errorMessage.MessageDetail)
@@ -100,7 +99,7 @@ Partial Module Main
             Console.Debug2("Proyectos obtenidos correctamente")
             Console.Trace3("Cantidad de proyectos totales: {0}", proyectos.Count.ToString)
         Else
-            Dim errorMessage As HttpErrorMessage = Await response.Content.ReadAsAsync(Of HttpErrorMessage)
+            Dim errorMessage As HttpErrorMessage = Await HttpErrorMessage.Leer(response)
             Console.Error2("Ha ocurrido un error al intentar obtener la lista de proyectos desde la API")
             Console.Error3("Mensaje: {0}", errorMessage.Message)
             Console.Error3("Detalles: {0}", errorMessage.MessageDetail)

@@ -33,7 +33,7 @@ Partial Module Main
         Else
             ' On failure, the response body is read as an HttpErrorMessage so that its message and
             ' details can be logged.
-            Dim ex As HttpErrorMessage = Await response.Content.ReadAsAsync(Of HttpErrorMessage)
+            Dim ex As HttpErrorMessage = Await HttpErrorMessage.Leer(response)
             Console.Error3("Ha ocurrido un error al intentar obtener el menu de proyectos desde la API")
             Console.Error4("Mensaje: {0}", ex.Message)
             Console.Error4("Detalles: {0}", ex.MessageDetail)
@@ -76,5 +76,15 @@ End Class
 Friend Class HttpErrorMessage
     Public Property Message As String
     Public Property MessageDetail As String
+
+    ''' <summary>Reads the error body of a failed answer; an empty or non-JSON body gives its status text as the message.</summary>
+    Public Shared Async Function Leer(response As HttpResponseMessage) As Task(Of HttpErrorMessage)
+        Try
+            Dim leido As HttpErrorMessage = Await response.Content.ReadAsAsync(Of HttpErrorMessage)()
+            If leido IsNot Nothing Then Return leido
+        Catch ex As Exception When TypeOf ex Is UnsupportedMediaTypeException OrElse TypeOf ex Is JsonException
+        End Try
+        Return New HttpErrorMessage With {.Message = response.ReasonPhrase}
+    End Function
 End Class
 #End Region

@@ -212,12 +212,12 @@ Partial Module Main
                                 }
 
                             If importar.ShowDialog <> Windows.Forms.DialogResult.Cancel Then
-                                ' SafeFileName holds only the file name. Both the existence check
-                                ' and the copy therefore resolve against the current working
-                                ' directory.
-                                If Not File.Exists(importar.SafeFileName) Then
-                                    File.Copy(importar.FileName, importar.SafeFileName)
-                                    iniSeleccionado = importar.SafeFileName
+                                ' SafeFileName holds only the file name. It is copied into the
+                                ' executable's folder, the only one searched above.
+                                Dim destino As String = Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location), importar.SafeFileName)
+                                If Not File.Exists(destino) Then
+                                    File.Copy(importar.FileName, destino)
+                                    iniSeleccionado = destino
                                 Else
                                     MessageBox.Show("El archivo especificado ya existe en la carpeta de la aplicación", "", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                     Environment.ExitCode = 22
@@ -309,25 +309,30 @@ Partial Module Main
                 .WorkingDirectory = ubicExe
             }
 
-            Dim proceso As New Process With {
+            Using proceso As New Process With {
                 .StartInfo = pInfo
             }
 
-            proceso.Start()
-            ' Waits at most 300000 ms, which is 5 minutes.
-            proceso.WaitForExit(300000)
+                proceso.Start()
+                ' Waits at most 300000 ms, which is 5 minutes. A backup still running then is left
+                ' to finish on its own, and its exit code is not read.
+                If Not proceso.WaitForExit(300000) Then
+                    Console.Warn2("El backup sigue en curso después de 5 minutos")
+                    Return
+                End If
 
-            ' Exit code 12 is a database connection failure and 5 a backup error; other codes are
-            ' ignored. None of them changes this program's exit code.
-            Select Case proceso.ExitCode
-                Case 0
-                    Console.Info2("Backup terminado correctamente")
-                Case 12
-                    Console.Info2("El proceso de backup no ha podido conectarse correctamente a la base de datos")
-                Case 5
-                    Console.Error2("Ha ocurrido un error al realizar el backup")
-                Case Else
-            End Select
+                ' Exit code 12 is a database connection failure and 5 a backup error; other codes are
+                ' ignored. None of them changes this program's exit code.
+                Select Case proceso.ExitCode
+                    Case 0
+                        Console.Info2("Backup terminado correctamente")
+                    Case 12
+                        Console.Info2("El proceso de backup no ha podido conectarse correctamente a la base de datos")
+                    Case 5
+                        Console.Error2("Ha ocurrido un error al realizar el backup")
+                    Case Else
+                End Select
+            End Using
 
         Else
             Console.Warn2("Backup no realizado porque el ejecutable ZenraRa.Backup.exe no se encuentra")
@@ -359,53 +364,54 @@ Partial Module Main
             LogManager.ReconfigExistingLoggers()
 
 
-            Dim oCon As SqlConnection = ConectarBaseDestino()
-            If oCon Is Nothing Then Environment.ExitCode = 12 : Exit Function
+            Using oCon As SqlConnection = ConectarBaseDestino()
+                If oCon Is Nothing Then Environment.ExitCode = 12 : Exit Function
 
-            codigoUsuarioDaz = ObtenerUsuarioRENROVAN(oCon)
-            If Not codigoUsuarioDaz.HasValue Then Environment.ExitCode = 58 : Exit Function
+                codigoUsuarioDaz = ObtenerUsuarioRENROVAN(oCon)
+                If Not codigoUsuarioDaz.HasValue Then Environment.ExitCode = 58 : Exit Function
 
-            Dim url As String = My.Settings.API_URL
-            If Not String.IsNullOrEmpty(url) Then
-                httpClient.BaseAddress = New Uri(url)
-                httpClient.DefaultRequestHeaders.Accept.Clear()
-                httpClient.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/json"))
-            Else
-                Console.Error("No está configurada la URL de la API de RENROVAN")
-                Environment.ExitCode = 40
-                Exit Function
-            End If
+                Dim url As String = My.Settings.API_URL
+                If Not String.IsNullOrEmpty(url) Then
+                    httpClient.BaseAddress = New Uri(url)
+                    httpClient.DefaultRequestHeaders.Accept.Clear()
+                    httpClient.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/json"))
+                Else
+                    Console.Error("No está configurada la URL de la API de RENROVAN")
+                    Environment.ExitCode = 40
+                    Exit Function
+                End If
 
-            If Await LogearEnAPI() Then
+                If Await LogearEnAPI() Then
 
-                If actualizaPantallas Then
-                    ' Screens are updated only when the default groups could be verified or
-                    ' created. Preprocesses are updated before the screens, both with the same
-                    ' connection.
-                    If ActualizarGrupos(oCon) Then
-                        ActualizarPreProcesos(oCon).GetAwaiter.GetResult()
-                        ActualizarPantallas(oCon, idActualizar).GetAwaiter.GetResult()
-                    Else
-                        Console.Error("Error al actualizar lista de grupos. No se actualizarán las pantallas")
+                    If actualizaPantallas Then
+                        ' Screens are updated only when the default groups could be verified or
+                        ' created. Preprocesses are updated before the screens, both with the same
+                        ' connection.
+                        If ActualizarGrupos(oCon) Then
+                            ActualizarPreProcesos(oCon).GetAwaiter.GetResult()
+                            ActualizarPantallas(oCon, idActualizar).GetAwaiter.GetResult()
+                        Else
+                            Console.Error("Error al actualizar lista de grupos. No se actualizarán las pantallas")
+                        End If
                     End If
-                End If
-                If actualizaProyectos Then
-                    ActualizarProyectos(oCon, idActualizar).GetAwaiter.GetResult()
-                End If
-                If actualizaPRGs Then
-                    ActualizarPrgs(oCon).GetAwaiter.GetResult()
-                End If
+                    If actualizaProyectos Then
+                        ActualizarProyectos(oCon, idActualizar).GetAwaiter.GetResult()
+                    End If
+                    If actualizaPRGs Then
+                        ActualizarPrgs(oCon).GetAwaiter.GetResult()
+                    End If
 
-                ' The backup runs only after a successful API login. It runs whatever the outcome
-                ' of the screen and project updates.
-                If correBackup Then
-                    CorrerBackupEspecificas()
+                    ' The backup runs only after a successful API login. It runs whatever the outcome
+                    ' of the screen and project updates.
+                    If correBackup Then
+                        CorrerBackupEspecificas()
+                    End If
+
+                Else
+                    Environment.ExitCode = 41
+
                 End If
-
-            Else
-                Environment.ExitCode = 41
-
-            End If
+            End Using
 
         End If
 

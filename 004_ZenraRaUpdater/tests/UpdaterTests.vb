@@ -115,6 +115,31 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub UnErrorDeLaApiSinCuerpoSeInformaYLaActualizacionSigue()
+        Dim programa = Instalar()
+        File.WriteAllText(programa & ".config", File.ReadAllText(programa & ".config").Replace(":5080/", ":5082/"))
+        Using api As New Net.HttpListener
+            api.Prefixes.Add("http://127.0.0.1:5082/")
+            api.Start()
+            Threading.Tasks.Task.Run(Sub()
+                                         Do
+                                             Dim pedido = api.GetContext()
+                                             Dim login = pedido.Request.Url.AbsolutePath = "/api/login"
+                                             Dim cuerpo = Text.Encoding.UTF8.GetBytes(If(login, """token""", ""))
+                                             pedido.Response.StatusCode = If(login, 200, 401)
+                                             pedido.Response.OutputStream.Write(cuerpo, 0, cuerpo.Length)
+                                             pedido.Response.Close()
+                                         Loop
+                                     End Sub)
+            Dim r = Entorno.Correr(programa, "-noback")
+            Assert.Equal(0, r.Codigo)
+            Assert.Contains("Ha ocurrido un error al intentar obtener la lista de proyectos desde la API", r.Salida)
+            Assert.Contains("Ha ocurrido un error al intentar obtener la lista de PRGs desde la API", r.Salida)
+            Assert.Contains("Mensaje: Unauthorized", r.Salida)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LaActualizacionCompletaTraeTodoYCorreElBackup()
         Dim programa = Instalar()
         Dim r = Entorno.Correr(programa, "")
@@ -202,13 +227,22 @@ Public Class UpdaterTests
         Assert.Equal(0, Valor("SELECT COUNT(*) FROM renrovan.Pantallas WHERE Id = 10"))
     End Sub
 
-    <Fact>
-    Public Sub LaConsultaNoEscribeNada()
+    <Theory>
+    <InlineData("", "no existe en el cliente")>
+    <InlineData("INSERT INTO renrovan.Pantallas (Id, GrupoId, Nombre, Habilitada, Modificacion) VALUES (10, 30, 'Vieja', true, '2020-01-01');
+                 INSERT INTO renrovan.PreProcesos VALUES (1, 'Viejo', NULL, '2020-01-01', 7);
+                 INSERT INTO renrovan.Proyectos VALUES (20, 'Viejo', NULL, '2020-01-01', 7);
+                 INSERT INTO dbo.RENROVAN_PRGS (""P_SISTEMA"", ""P_PROCESO"") VALUES ('VEN', 'FACTURAR'), ('CON', 'ASIENTOS');", "tiene una actualización pendiente")>
+    Public Sub LaConsultaNoEscribeNada(locales As String, aviso As String)
+        Entorno.Reiniciar(locales)
         Dim r = Correr("-consulta -noback")
         Assert.Equal(0, r.Codigo)
-        Assert.Contains("La pantalla 'Clientes' (Id: 10) no existe en el cliente", r.Salida)
-        Assert.Contains("El proyecto 'Ventas' (Id: 20) no existe en el cliente", r.Salida)
-        Assert.Equal(0, Valor("SELECT (SELECT COUNT(*) FROM renrovan.Grupos WHERE Id > 9000) + (SELECT COUNT(*) FROM renrovan.Pantallas WHERE Id = 10) + (SELECT COUNT(*) FROM renrovan.Proyectos WHERE Id = 20) + (SELECT COUNT(*) FROM dbo.RENROVAN_PRGS)"))
+        Assert.Contains($"El PreProceso 'Saldos' (Id: 1) {aviso}", r.Salida)
+        Assert.Contains($"La pantalla 'Clientes' (Id: 10) {aviso}", r.Salida)
+        Assert.Contains($"El proyecto 'Ventas' (Id: 20) {aviso}", r.Salida)
+        Assert.Contains($"El PRG 'CON' - ASIENTOS {aviso}", r.Salida)
+        Assert.DoesNotContain("Error", r.Salida)
+        Assert.Equal(0, Valor("SELECT (SELECT COUNT(*) FROM renrovan.Grupos WHERE Id > 9000) + (SELECT COUNT(*) FROM renrovan.Pantallas WHERE Nombre = 'Clientes') + (SELECT COUNT(*) FROM renrovan.Proyectos WHERE Nombre = 'Ventas') + (SELECT COUNT(*) FROM renrovan.PreProcesos WHERE Nombre = 'Saldos') + (SELECT COUNT(*) FROM dbo.RENROVAN_PRGS WHERE ""P_DESCRIPCION"" IS NOT NULL)"))
     End Sub
 
     <Fact>

@@ -37,12 +37,9 @@ End Class
 
 ''' <summary>
 ''' Base of every logica class: runs parameterized SQL through the connection and transaction it is
-''' given, and keeps the last error in MessageError. A transaction left open by its caller is rolled
-''' back before the connection is used again without one.
+''' given, and keeps the last error in MessageError.
 ''' </summary>
 Public MustInherit Class LogicaBase
-    Private Shared ReadOnly abiertas As New Dictionary(Of SqlConnection, SqlTransaction)
-
     Public Property Conexion As SqlConnection
     Public Property MessageError As String = String.Empty
 
@@ -51,10 +48,7 @@ Public MustInherit Class LogicaBase
     End Sub
 
     Public Function EmpezarTransaccion(Optional nivel As IsolationLevel = IsolationLevel.ReadCommitted) As SqlTransaction
-        CerrarAbandonada()
-        Dim tran = Conexion.BeginTransaction(nivel)
-        abiertas(Conexion) = tran
-        Return tran
+        Return Conexion.BeginTransaction(nivel)
     End Function
 
     Public Sub ConfirmarTransaccion(tran As SqlTransaction)
@@ -65,14 +59,8 @@ Public MustInherit Class LogicaBase
         If tran?.Connection IsNot Nothing Then tran.Rollback()
     End Sub
 
-    Private Sub CerrarAbandonada()
-        Dim tran As SqlTransaction = Nothing
-        If abiertas.TryGetValue(Conexion, tran) AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
-    End Sub
-
     ''' <summary>A command whose parameters are given as name, value pairs; a Type instead of a value is a typed NULL.</summary>
     Protected Function Comando(sql As String, tran As SqlTransaction, ParamArray parametros As Object()) As SqlCommand
-        If tran Is Nothing Then CerrarAbandonada()
         Dim cmd As New SqlCommand(sql, Conexion, tran)
         For i = 0 To parametros.Length - 1 Step 2
             Dim valor = parametros(i + 1)
