@@ -7,7 +7,7 @@ namespace ZenraRa.Backup.Launcher
         [System.STAThread]
         static void Main()
         {
-            Application.Run(new frmPincipal());
+            Application.Run(new frmPrincipal());
         }
     }
 }

@@ -31,7 +31,7 @@ namespace ZenraRa.Backup.Launcher.Tests
             Directory.SetCurrentDirectory(carpeta);
             try
             {
-                using (var f = new frmPincipal())
+                using (var f = new frmPrincipal())
                 using (var cerrador = new System.Windows.Forms.Timer { Interval = 200 })
                 {
                     cerrador.Tick += (s, e) =>
@@ -133,7 +133,7 @@ namespace ZenraRa.Backup.Launcher.Tests
         [Fact]
         public void LasCajasDeTextoSiguenASusCasillas()
         {
-            using (var f = new frmPincipal())
+            using (var f = new frmPrincipal())
             {
                 foreach (var (check, controles) in new[] { ("chkNombre", new[] { "txtNombre" }), ("chkId", new[] { "txtId", "chkIdNegativo" }), ("chkGrupo", new[] { "txtGrupo" }) })
                 {

@@ -80,7 +80,7 @@ Public Class frmPrincipal
         Process.Start(start)?.Dispose()
     End Sub
 
-    Private Sub frmPincipal_KeyUp(sender As Object, e As KeyEventArgs) Handles MyBase.KeyUp
+    Private Sub frmPrincipal_KeyUp(sender As Object, e As KeyEventArgs) Handles MyBase.KeyUp
         If e.KeyCode = Keys.Escape Then
             ' With KeyPreview set, Escape reaches here from any focused control, and Exit ends the
             ' process without the normal form closing.

@@ -6,13 +6,10 @@ using System.Runtime.CompilerServices;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Windows.Forms;
-using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace ZenraRa.Backup.Launcher
 {
-    [global::Microsoft.VisualBasic.CompilerServices.DesignerGenerated()]
-    public class frmPincipal : Form
+    public class frmPrincipal : Form
     {
 
         // Form overrides dispose to clean up the component list.
@@ -38,12 +35,12 @@ namespace ZenraRa.Backup.Launcher
         /// The designer defaults are Debug logging, back up everything, local only, and the three
         /// text inputs disabled until their checkboxes are ticked.
         /// </summary>
-        public frmPincipal()
+        public frmPrincipal()
         {
             // The handler is attached before InitializeComponent sets KeyPreview. It still
             // receives keys from child controls, because KeyPreview is set before the form is
             // shown.
-            KeyUp += new KeyEventHandler(frmPincipal_KeyUp);
+            KeyUp += new KeyEventHandler(frmPrincipal_KeyUp);
             InitializeComponent();
         }
 
@@ -53,7 +50,7 @@ namespace ZenraRa.Backup.Launcher
         [DebuggerStepThrough()]
         private void InitializeComponent()
         {
-            System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(frmPincipal));
+            System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(frmPrincipal));
             btnEjecutar = new Button();
             txtId = new TextBox();
             grpLog = new GroupBox();
@@ -78,7 +75,7 @@ namespace ZenraRa.Backup.Launcher
             grpBackupDe.SuspendLayout();
             this.SuspendLayout();
             // btnEjecutar
-            btnEjecutar.Anchor = (AnchorStyles)(AnchorStyles.Bottom | AnchorStyles.Right);
+            btnEjecutar.Anchor = AnchorStyles.Bottom | AnchorStyles.Right;
             btnEjecutar.Font = new Font("Microsoft Sans Serif", 12f, FontStyle.Regular, GraphicsUnit.Point, (byte)0);
             btnEjecutar.Location = new Point(258, 318);
             btnEjecutar.Name = "btnEjecutar";
@@ -275,7 +272,7 @@ namespace ZenraRa.Backup.Launcher
             chkIdNegativo.TabIndex = 17;
             chkIdNegativo.Text = "ID negativo";
             chkIdNegativo.UseVisualStyleBackColor = true;
-            // frmPincipal
+            // frmPrincipal
             AcceptButton = btnEjecutar;
             AutoScaleDimensions = new SizeF(6f, 13f);
             AutoScaleMode = AutoScaleMode.Font;
@@ -298,7 +295,7 @@ namespace ZenraRa.Backup.Launcher
             Icon = (Icon)resources.GetObject("$this.Icon");
             KeyPreview = true;
             MaximizeBox = false;
-            Name = "frmPincipal";
+            Name = "frmPrincipal";
             Text = "Launcher ZenraRa.Backup";
             grpLog.ResumeLayout(false);
             grpLog.PerformLayout();
@@ -326,18 +323,16 @@ namespace ZenraRa.Backup.Launcher
             [MethodImpl(MethodImplOptions.Synchronized)]
             set
             {
-                EventHandler value2 = btnEjecutar_Click;
-                Button btnEjecutar = _btnEjecutar;
-                if (btnEjecutar != null)
+                EventHandler handler = btnEjecutar_Click;
+                if (_btnEjecutar != null)
                 {
-                    btnEjecutar.Click -= value2;
+                    _btnEjecutar.Click -= handler;
                 }
 
                 _btnEjecutar = value;
-                btnEjecutar = _btnEjecutar;
-                if (btnEjecutar != null)
+                if (_btnEjecutar != null)
                 {
-                    btnEjecutar.Click += value2;
+                    _btnEjecutar.Click += handler;
                 }
             }
         }
@@ -514,18 +509,16 @@ namespace ZenraRa.Backup.Launcher
             [MethodImpl(MethodImplOptions.Synchronized)]
             set
             {
-                EventHandler value2 = chkNombre_CheckedChanged;
-                CheckBox chkNombre = _chkNombre;
-                if (chkNombre != null)
+                EventHandler handler = chkNombre_CheckedChanged;
+                if (_chkNombre != null)
                 {
-                    chkNombre.CheckedChanged -= value2;
+                    _chkNombre.CheckedChanged -= handler;
                 }
 
                 _chkNombre = value;
-                chkNombre = _chkNombre;
-                if (chkNombre != null)
+                if (_chkNombre != null)
                 {
-                    chkNombre.CheckedChanged += value2;
+                    _chkNombre.CheckedChanged += handler;
                 }
             }
         }
@@ -558,18 +551,16 @@ namespace ZenraRa.Backup.Launcher
             [MethodImpl(MethodImplOptions.Synchronized)]
             set
             {
-                EventHandler value2 = chkId_CheckedChanged;
-                CheckBox chkId = _chkId;
-                if (chkId != null)
+                EventHandler handler = chkId_CheckedChanged;
+                if (_chkId != null)
                 {
-                    chkId.CheckedChanged -= value2;
+                    _chkId.CheckedChanged -= handler;
                 }
 
                 _chkId = value;
-                chkId = _chkId;
-                if (chkId != null)
+                if (_chkId != null)
                 {
-                    chkId.CheckedChanged += value2;
+                    _chkId.CheckedChanged += handler;
                 }
             }
         }
@@ -602,18 +593,16 @@ namespace ZenraRa.Backup.Launcher
             [MethodImpl(MethodImplOptions.Synchronized)]
             set
             {
-                EventHandler value2 = chkGrupo_CheckedChanged;
-                CheckBox chkGrupo = _chkGrupo;
-                if (chkGrupo != null)
+                EventHandler handler = chkGrupo_CheckedChanged;
+                if (_chkGrupo != null)
                 {
-                    chkGrupo.CheckedChanged -= value2;
+                    _chkGrupo.CheckedChanged -= handler;
                 }
 
                 _chkGrupo = value;
-                chkGrupo = _chkGrupo;
-                if (chkGrupo != null)
+                if (_chkGrupo != null)
                 {
-                    chkGrupo.CheckedChanged += value2;
+                    _chkGrupo.CheckedChanged += handler;
                 }
             }
         }
@@ -723,8 +712,7 @@ namespace ZenraRa.Backup.Launcher
         {
             // Every switch is appended with a leading space, so the argument string begins with a
             // space. The console program must tolerate that leading space.
-            string arg;
-            arg = "";
+            string arg = "";
             // Normal level adds no switch, so the console program's default level applies when
             // neither Debug nor Trace is checked.
             if (rdLogDebug.Checked)
@@ -776,13 +764,9 @@ namespace ZenraRa.Backup.Launcher
                     return;
                 }
 
-                string s;
-                int i;
-                s = txtId.Text;
-                i = default;
                 // TryParse uses the current culture and accepts a leading sign and surrounding
                 // spaces, so "-5" passes here even when the negative box is unchecked.
-                if (!int.TryParse(s, out i))
+                if (!int.TryParse(txtId.Text, out _))
                 {
                     MessageBox.Show("El ID especificado no es válido");
                     return;
@@ -829,7 +813,7 @@ namespace ZenraRa.Backup.Launcher
         /// Escape ends the whole process immediately through Environment.Exit instead of closing
         /// the form normally. Any console program already started keeps running.
         /// </summary>
-        private void frmPincipal_KeyUp(object sender, KeyEventArgs e)
+        private void frmPrincipal_KeyUp(object sender, KeyEventArgs e)
         {
             if (e.KeyCode == Keys.Escape)
             {
