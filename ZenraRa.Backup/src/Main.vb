@@ -179,7 +179,7 @@ Module Main
         Dim fileName As String
 
         ' Levanto el INI
-        If Not LeeriIni() Then
+        If Not LeerIni() Then
             Return False
         End If
 
@@ -1219,8 +1219,7 @@ Module Main
             Dim listado As New List(Of String)
 
             Dim ftpResponse As FtpWebResponse = CType(CrearFTPRequest(New Uri(My.Settings.UrlBaseFTP), "NLST").GetResponse(), FtpWebResponse)
-            Dim der As Stream = ftpResponse.GetResponseStream()
-            Using streamReader As StreamReader = New StreamReader(der)
+            Using streamReader As StreamReader = New StreamReader(ftpResponse.GetResponseStream())
                 ' Levanta el archivo uno por uno
                 While streamReader.Peek() <> -1
                     Dim archivo As String = streamReader.ReadLine
@@ -1279,7 +1278,7 @@ Module Main
 
 #Region " Databases "
 
-    Private Function LeeriIni() As Boolean
+    Private Function LeerIni() As Boolean
         Dim ini As String = String.Empty
         Dim listadoDats As List(Of String)
 

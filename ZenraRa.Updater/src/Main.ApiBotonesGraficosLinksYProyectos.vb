@@ -88,7 +88,7 @@ Partial Module Main
     ''' Fetches every project from /api/proyectos2. It returns Nothing on a non-success status, so
     ''' callers must check before reading its screens.
     ''' </summary>
-    Private Async Function GetProyetosAsync() As Task(Of List(Of Proyecto))
+    Private Async Function GetProyectosAsync() As Task(Of List(Of Proyecto))
         Dim proyectos As List(Of Proyecto) = Nothing
 
         Console.Info2("Obteniendo lista de proyectos desde API")

@@ -33,10 +33,10 @@ Partial Module Main
         Else
             ' On failure, the response body is read as an HttpErrorMessage so that its message and
             ' details can be logged.
-            Dim ex As HttpErrorMessage = Await HttpErrorMessage.Leer(response)
+            Dim errorMessage As HttpErrorMessage = Await HttpErrorMessage.Leer(response)
             Console.Error3("Ha ocurrido un error al intentar obtener el menu de proyectos desde la API")
-            Console.Error4("Mensaje: {0}", ex.Message)
-            Console.Error4("Detalles: {0}", ex.MessageDetail)
+            Console.Error4("Mensaje: {0}", errorMessage.Message)
+            Console.Error4("Detalles: {0}", errorMessage.MessageDetail)
         End If
 
         Return menuProyecto
@@ -44,17 +44,6 @@ Partial Module Main
 #End Region
 
 End Module
-#Region "Procesar Servicio"
-#Region "ParamServProcesar"
-#End Region
-#Region "ProcesarParams"
-#End Region
-#Region "Enumeraciones"
-
-#End Region
-#Region "InitDesc"
-#End Region
-#End Region
 #Region "Clases"
 Friend Class Usuario
     Public Property UserName As String

@@ -24,7 +24,7 @@ Partial Module Main
 
     Console.Info("Inicio de actualización de Proyectos")
 
-    Dim listProyectos = If(Await GetProyetosAsync(), New List(Of Proyecto))
+    Dim listProyectos = If(Await GetProyectosAsync(), New List(Of Proyecto))
 
     For Each item In listProyectos
       ' Negative ids from the source are never synced.

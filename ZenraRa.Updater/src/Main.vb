@@ -98,10 +98,10 @@ Partial Module Main
                     Console.WriteLine("-f   -force        Fuerza la actualización de los items por más que las fechas de modificación no sean más actuales")
                     Console.WriteLine("-nb  -noback       Indica no correr el proceso de backups de definiciones específicas de la empresa")
                     Console.WriteLine("-h,  -help, -?     Muestra esta ayuda")
-                    Environment.Exit(0)
+                    Environment.Exit(ExitCodes.OK)
                 Case Else
                     Console.Error("El parámetro {0} ingresado no es válido", vars(x))
-                    Environment.Exit(30)
+                    Environment.Exit(ExitCodes.ParametroInvalido)
             End Select
         Next
 
@@ -177,7 +177,7 @@ Partial Module Main
         Return False
 
     End Function
-    Private Function LeeriIni() As Boolean
+    Private Function LeerIni() As Boolean
 
         Dim iniSeleccionado As String = String.Empty
 
@@ -189,7 +189,7 @@ Partial Module Main
             Case 0
                 If silenciosa Then
                     Console.Error("No se ha encontrado un DAT válido para la aplicación")
-                    Environment.ExitCode = 20
+                    Environment.ExitCode = ExitCodes.DatINI
                     Return False
                 Else
                     Dim respuesta As RenrovanDialogResult = RenrovanMessagebox.Show("No se ha encontrado ningún archivo de configuración válido en la carpeta de instalación", "", RenrovanMessageBoxButtons.CrearImportarCancelar, MessageBoxIcon.Question)
@@ -199,7 +199,7 @@ Partial Module Main
                             If ofrmCrear.ShowDialog = Windows.Forms.DialogResult.OK Then
                                 iniSeleccionado = ofrmCrear.Ini
                             Else
-                                Environment.ExitCode = 21
+                                Environment.ExitCode = ExitCodes.Cancelado
                                 Return False
                             End If
                         Case RenrovanDialogResult.Importar
@@ -220,15 +220,15 @@ Partial Module Main
                                     iniSeleccionado = destino
                                 Else
                                     MessageBox.Show("El archivo especificado ya existe en la carpeta de la aplicación", "", MessageBoxButtons.OK, MessageBoxIcon.Error)
-                                    Environment.ExitCode = 22
+                                    Environment.ExitCode = ExitCodes.YaExiste
                                     Return False
                                 End If
                             Else
-                                Environment.ExitCode = 21
+                                Environment.ExitCode = ExitCodes.Cancelado
                                 Return False
                             End If
                         Case Else
-                            Environment.ExitCode = 21
+                            Environment.ExitCode = ExitCodes.Cancelado
                             Return False
                     End Select
                 End If
@@ -237,7 +237,7 @@ Partial Module Main
             Case Else
                 If silenciosa Then
                     Console.Error("No se ha encontrado un DAT válido para la aplicación")
-                    Environment.ExitCode = 20
+                    Environment.ExitCode = ExitCodes.DatINI
                     Return False
                 Else
                     Dim ofrmSeleccionar As New frmSeleccionarEmpresa
@@ -246,7 +246,7 @@ Partial Module Main
                     If ofrmSeleccionar.SelectedIni.Length > 0 Then
                         iniSeleccionado = ofrmSeleccionar.SelectedIni
                     Else
-                        Environment.ExitCode = 20
+                        Environment.ExitCode = ExitCodes.DatINI
                         Return False
                     End If
                 End If
@@ -324,11 +324,11 @@ Partial Module Main
                 ' Exit code 12 is a database connection failure and 5 a backup error; other codes are
                 ' ignored. None of them changes this program's exit code.
                 Select Case proceso.ExitCode
-                    Case 0
+                    Case ExitCodes.OK
                         Console.Info2("Backup terminado correctamente")
-                    Case 12
+                    Case ExitCodes.BaseDatos
                         Console.Info2("El proceso de backup no ha podido conectarse correctamente a la base de datos")
-                    Case 5
+                    Case ExitCodes.Backup
                         Console.Error2("Ha ocurrido un error al realizar el backup")
                     Case Else
                 End Select
@@ -344,11 +344,11 @@ Partial Module Main
     ''' Runs the whole update and reports failures through Environment.ExitCode: 12 when the
     ''' database connection fails, 58 when the 'renrovan' user is missing, 40 when no API URL is
     ''' configured and 41 when the API login fails. The configuration-file codes 20 to 22 come from
-    ''' LeeriIni.
+    ''' LeerIni.
     ''' </summary>
     Private Async Function Proceso(actualizaPRGs As Boolean, actualizaPantallas As Boolean, actualizaProyectos As Boolean, idActualizar As Integer?) As Task
 
-        If LeeriIni() Then
+        If LeerIni() Then
 
             ' The "logDB" target must exist in the NLog configuration. Its server and credentials
             ' are only known after the .dat file has been read, so it is pointed at the company
@@ -365,7 +365,7 @@ Partial Module Main
 
 
             Using oCon As SqlConnection = ConectarBaseDestino()
-                If oCon Is Nothing Then Environment.ExitCode = 12 : Exit Function
+                If oCon Is Nothing Then Environment.ExitCode = ExitCodes.BaseDatos : Exit Function
 
                 codigoUsuarioDaz = ObtenerUsuarioRENROVAN(oCon)
                 If Not codigoUsuarioDaz.HasValue Then Environment.ExitCode = 58 : Exit Function
